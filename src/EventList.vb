@@ -155,7 +155,7 @@ Public Class EventList
             iEvents = iEvents + 1
             'Determine Winner
             If oCurrentEvent.PlayerID >= 0 AndAlso oCurrentEvent.PlayerID < oPlayerArray.Players.Length Then
-                If oPlayerArray.Players(oCurrentEvent.PlayerID).PlayerType = PlayerList.PlayerType.tUser Then
+                If oPlayerArray.Players(oCurrentEvent.PlayerID).PlayerType = PlayerTypes.PLAYER Then
                     iTempWinner = oCurrentEvent.PlayerID
                 End If
             End If
@@ -525,13 +525,13 @@ Public Class EventList
         oTempEvent.Units = 0
 
         oPlayerArray.SetPlayerLeftFlag(oTempEvent.PlayerID)
-        If oPlayerArray.Players(oTempEvent.PlayerID).PlayerType = PlayerList.PlayerType.tUser Then
+        If oPlayerArray.Players(oTempEvent.PlayerID).PlayerType = PlayerTypes.PLAYER Then
             iActualPlayers = iActualPlayers - 1
         End If
         If iActualPlayers = 1 Then
             'Find this one player who must have not quit
             For i = 0 To oPlayerArray.Length - 1
-                If oPlayerArray.Players(i).PlayerType = PlayerList.PlayerType.tUser And oPlayerArray.Players(i).LeftGame = False Then
+                If oPlayerArray.Players(i).PlayerType = PlayerTypes.PLAYER And oPlayerArray.Players(i).LeftGame = False Then
                     sWinner = oPlayerArray.Players(i).Name
 
                 End If
