@@ -23,7 +23,7 @@ Public Class MessageList
   End Sub
   Private Function fLoadMessages(ByRef bData() As Byte, Optional ByRef oPlayerList As PlayerList = Nothing) As Boolean
     Dim XLcur As Integer = 0, XLx As Integer, XLy As Integer, XLTotalFrames As Integer = 0
-    ReDim aMessages(0)
+    aMessages = New Message() {New Message}
     Try
       While True
         ' Leading 7-byte records with 0 at offset 0 and &H80 at offset 2 are skipped. If fewer
@@ -62,7 +62,7 @@ Public Class MessageList
     Catch ex As Exception
       For XLx = 0 To aMessages.Length - 1
         If aMessages(XLx) Is Nothing Then
-          ReDim Preserve aMessages(XLx)
+          ReDim Preserve aMessages(XLx - 1)
           Exit For
         End If
       Next

@@ -120,6 +120,14 @@ Public Class MessageListTests
     End Sub
 
     <Fact>
+    Sub CutOrShortDataLeavesNoEmptySlot()
+        Dim m = Read(B(&H40, 1, 0, 2, "hi", &H40, 2, 0, 10, "gg"))
+        Assert.Equal({"hi"}, m.Select(Function(x) x.Msg))
+        m = Read(B(0, 1, &H80, 1, 2, 3, 4, 9, 9, 9, 9))
+        Assert.Equal("", Assert.Single(m).Msg)
+    End Sub
+
+    <Fact>
     Sub PlayerIdZeroLeavesNamesFromThereOn()
         Dim m = Read(B(&H40, 1, 0, 2, "hi", &H40, 0, 0, 2, "yo", &H40, 2, 0, 2, "gg"))
         Assert.Equal({"hi", "yo", "gg"}, m.Select(Function(x) x.Msg))
