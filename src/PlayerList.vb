@@ -96,6 +96,7 @@ Public Class PlayerList
 
     Public Sub New()
         ReDim aPlayers(0)
+        aPlayers(0) = New Player
     End Sub
 
     Public Sub New(ByRef bData() As Byte)
@@ -155,9 +156,10 @@ Public Class PlayerList
                     sName &= Chr(bData(j))
                 Next j
 
-                ReDim Preserve aPlayers(iPlayerNdx)
                 iPlayerType = fGetPlayerType(sSearch, sName, False)
-                aPlayers(iPlayerNdx) = fGetPlayerInfo(bData, sSearch, sName, iPlayerType, iByteRead)
+                Dim oPlayer As Player = fGetPlayerInfo(bData, sSearch, sName, iPlayerType, iByteRead)
+                ReDim Preserve aPlayers(iPlayerNdx)
+                aPlayers(iPlayerNdx) = oPlayer
                 aPlayers(iPlayerNdx).UnitsSeen = New UInteger() {0UI}
                 aPlayers(iPlayerNdx).AbilitiesSeen = New UInteger() {0UI}
                 aPlayers(iPlayerNdx).UpgradesSeen = New UInteger() {0UI}

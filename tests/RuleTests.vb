@@ -66,7 +66,7 @@ Public Class PlayerListTests
     Sub ColourOver255KeepsPlayersBefore()
         Dim p As New PlayerList
         Assert.True(p.fLoadPlayers(B(Info(B(), B(3, "Ann", 1, &H50, 1, "255,1,2,3", 3, "Ben", 1, &H50, 1, "300,1,2,3")), 0)))
-        Assert.Equal("Ann", p.Players(0).Name)
+        Assert.Equal({"Ann"}, p.Players.Select(Function(x) x.Name))
         Assert.Equal("Protoss", p.Players(0).Race)
     End Sub
 End Class
