@@ -117,8 +117,14 @@ Public Class Replay
         End If
         Dim RArch As Mpq.CArchive = New MpqLib.Mpq.CArchive(sFile)
         Dim sTmpFile As String = System.IO.Path.GetTempFileName
-        RArch.ExportFile(IMG_FILE, sTmpFile)
-        ' Image.FromFile keeps the temporary file locked until the image is disposed.
-        oMapImage = Image.FromFile(sTmpFile)
+        Try
+            RArch.ExportFile(IMG_FILE, sTmpFile)
+            ' Read from memory, so that the temporary file is not held by the image and can go.
+            oMapImage = Image.FromStream(New System.IO.MemoryStream(System.IO.File.ReadAllBytes(sTmpFile)))
+        Finally
+            RArch.Close()
+            RArch.Dispose()
+            System.IO.File.Delete(sTmpFile)
+        End Try
     End Sub
 End Class

@@ -54,6 +54,19 @@ Friend Module Parts
         Return e
     End Function
 
+    Declare Function readlink Lib "libc" (path As String, buf As Byte(), size As Integer) As Integer
+
+    ''' <summary>
+    ''' The paths of the files this process holds open, from /proc/self/fd.
+    ''' </summary>
+    Function OpenFiles() As String()
+        Return IO.Directory.GetFiles("/proc/self/fd").Select(
+            Function(fd)
+                Dim buf(4095) As Byte
+                Return Text.Encoding.UTF8.GetString(buf, 0, Math.Max(readlink(fd, buf, buf.Length), 0))
+            End Function).ToArray
+    End Function
+
     ''' <summary>
     ''' Writes the parts to a new folder and packs them; gives the archive's path.
     ''' </summary>

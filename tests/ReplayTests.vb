@@ -64,8 +64,11 @@ Public Class ReplayTests
         Dim path = Pack(TwoPeopleInfo(), B(0, &H21, 5), B(0), image:=jpg.ToArray)
         Dim r As New Replay(path)
         Assert.ThrowsAny(Of Exception)(Function() r.MapImage)
+        Dim tempFiles = IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp")
         r.LoadMapImage(path)
         Assert.Equal(New Size(4, 3), r.MapImage.Size)
+        Assert.Empty(IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Except(tempFiles))
+        Assert.DoesNotContain(path, OpenFiles())
     End Sub
 
     <Fact>
