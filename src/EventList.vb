@@ -549,7 +549,7 @@ Public Class EventList
 
         iCurrent = iCurrent + 1
 
-        oTempEvent.EventType = cEventTypes.tLeft
+        oTempEvent.EventType = cEventTypes.tEntered
         oTempEvent.Units = 0
 
 
