@@ -60,6 +60,8 @@ Public Class MapInfo
   Private Function fLoadInfoFromReplayFile(ByRef bReplayData() As Byte) As Boolean
     Dim XLcur As Integer = 0, XLend As Integer, XLx As Integer, XLy As Integer, XLCh As Integer = 0
     XLend = bReplayData.Length - 1
+    sMapPath = ""
+    sClient = ""
     Try
 
       ' This scan has no bounds check: if DFLT never appears, indexing runs off the end and the
@@ -78,7 +80,7 @@ Public Class MapInfo
       XLCh = bReplayData(XLcur)
       XLcur += 1
       ' The path length is one byte, so the path has at most 255 characters; forward slashes
-      ' become backslashes. Text is appended, so a second parse extends the earlier path.
+      ' become backslashes.
       For XLx = 1 To XLCh
         If Chr(bReplayData(XLcur)) = "/" Then
           sMapPath += "\"
