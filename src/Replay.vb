@@ -61,52 +61,54 @@ Public Class Replay
         End If
         Dim RArch As Mpq.CArchive = New MpqLib.Mpq.CArchive(sFile)
 
-        Dim bBuffer() As Byte
-        Dim RFStrm As Mpq.CFileStream = New Mpq.CFileStream(RArch, INFO_FILE)
-        ' ReDim takes the upper bound, so each buffer is one byte longer than the stream and ends
-        ' in a zero, which the backward scan in PlayerList skips.
-        ReDim bBuffer(RFStrm.Length)
+        Try
+            Dim bBuffer() As Byte
+            Dim RFStrm As Mpq.CFileStream = New Mpq.CFileStream(RArch, INFO_FILE)
+            ' ReDim takes the upper bound, so each buffer is one byte longer than the stream and ends
+            ' in a zero, which the backward scan in PlayerList skips.
+            ReDim bBuffer(RFStrm.Length)
 
-        Dim RFileInfo As Mpq.CFileInfo = RArch.FindFiles(SYNC_FILE)(0)
-        ' From the sync file size: 38,400 bytes gives 38,400 / 64 + 1 = 601, which CalculateAPMs
-        ' treats as seconds.
-        iReplayLength = CLng(RFileInfo.Size / 64) + 1
+            Dim RFileInfo As Mpq.CFileInfo = RArch.FindFiles(SYNC_FILE)(0)
+            ' From the sync file size: 38,400 bytes gives 38,400 / 64 + 1 = 601, which CalculateAPMs
+            ' treats as seconds.
+            iReplayLength = CLng(RFileInfo.Size / 64) + 1
 
-        RFStrm.Read(bBuffer, 0, RFStrm.Length)
-        RFStrm.Close()
-        RFStrm.Dispose()
+            RFStrm.Read(bBuffer, 0, RFStrm.Length)
+            RFStrm.Close()
+            RFStrm.Dispose()
 
-        RMapInfo = New MapInfo(bBuffer)
-        ' The player list must exist before the event and message lists, which receive it.
-        RPlayerList = New PlayerList(bBuffer)
+            RMapInfo = New MapInfo(bBuffer)
+            ' The player list must exist before the event and message lists, which receive it.
+            RPlayerList = New PlayerList(bBuffer)
 
-        RFStrm = New Mpq.CFileStream(RArch, EVENT_FILE)
-        ReDim bBuffer(RFStrm.Length)
-        RFStrm.Read(bBuffer, 0, RFStrm.Length)
-        RFStrm.Close()
-        RFStrm.Dispose()
-        REventList = New EventList(bBuffer, RPlayerList)
-
-        RFileInfo = RArch.FindFiles(MESSAGE_FILE)(0)
-        ' A message file of 0 or 1 bytes gives an empty MessageList.
-        If RFileInfo.Size > 1 Then
-            RFStrm = New Mpq.CFileStream(RArch, MESSAGE_FILE)
+            RFStrm = New Mpq.CFileStream(RArch, EVENT_FILE)
             ReDim bBuffer(RFStrm.Length)
             RFStrm.Read(bBuffer, 0, RFStrm.Length)
             RFStrm.Close()
             RFStrm.Dispose()
-            If bBuffer.Length > 1 Then
-                RMessageList = New MessageList(bBuffer, RPlayerList)
+            REventList = New EventList(bBuffer, RPlayerList)
+
+            RFileInfo = RArch.FindFiles(MESSAGE_FILE)(0)
+            ' A message file of 0 or 1 bytes gives an empty MessageList.
+            If RFileInfo.Size > 1 Then
+                RFStrm = New Mpq.CFileStream(RArch, MESSAGE_FILE)
+                ReDim bBuffer(RFStrm.Length)
+                RFStrm.Read(bBuffer, 0, RFStrm.Length)
+                RFStrm.Close()
+                RFStrm.Dispose()
+                If bBuffer.Length > 1 Then
+                    RMessageList = New MessageList(bBuffer, RPlayerList)
+                End If
+            Else
+                RMessageList = New MessageList
             End If
-        Else
-            RMessageList = New MessageList
-        End If
 
-        ' Runs after the event and message lists have been built with the player list.
-        RPlayerList.CalculateAPMs(CUInt(iReplayLength))
-
-        RArch.Close()
-        RArch.Dispose()
+            ' Runs after the event and message lists have been built with the player list.
+            RPlayerList.CalculateAPMs(CUInt(iReplayLength))
+        Finally
+            RArch.Close()
+            RArch.Dispose()
+        End Try
 
         Return False
     End Function
