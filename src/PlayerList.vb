@@ -128,7 +128,7 @@ Public Class PlayerList
                 sSearch &= Chr(bData(i))
             Next i
 
-            Dim iPlayerCount As Integer = 0
+            Dim iNameLength As Integer = 0
             Dim bTop As Boolean = False
 
             ' Seek to the top of the Namne's list
@@ -149,10 +149,10 @@ Public Class PlayerList
             ' Each entry is a name-length byte and the name. fGetPlayerInfo moves iByteRead past
             ' the colour digits through its ByRef argument; a zero there ends the list.
             While True
-                iPlayerCount = bData(iByteRead)
+                iNameLength = bData(iByteRead)
                 sName = ""
                 iByteRead += 1
-                For j = iByteRead To iByteRead + iPlayerCount - 1
+                For j = iByteRead To iByteRead + iNameLength - 1
                     sName &= Chr(bData(j))
                 Next j
 
@@ -181,11 +181,11 @@ Public Class PlayerList
             ' appending only observers after the first-pass players.
             iByteRead = 1
             While True
-                iPlayerCount = bData(iByteRead)
+                iNameLength = bData(iByteRead)
                 sName = ""
                 iByteRead += 1
 
-                For j = iByteRead To iByteRead + iPlayerCount - 1
+                For j = iByteRead To iByteRead + iNameLength - 1
                     sName &= Chr(bData(j))
                 Next j
 
@@ -199,7 +199,7 @@ Public Class PlayerList
                     iPlayerNdx += 1
                 End If
 
-                iByteRead += iPlayerCount + 5
+                iByteRead += iNameLength + 5
                 If bData(iByteRead) = 0 Then Exit While
 
             End While
@@ -239,12 +239,12 @@ Public Class PlayerList
         Dim iCtr As Integer
         Dim iByteRead As Integer = 1
         Dim sTemp As Object
+        Dim iAlpha As Integer = 0
+        Dim iGreen As Integer = 0
         Dim iRed As Integer = 0
         Dim iBlue As Integer = 0
-        Dim iGreen As Integer = 0
-        Dim iAlpha As Integer = 0
-        Dim sTest As Object
         Dim sAlpha As Object
+        Dim sRed As Object
         Dim oQuickCheck As Byte
 
         Dim oP As New Player
@@ -300,24 +300,24 @@ Public Class PlayerList
 
         iByteRead += iCtr
 
-        sTest = ""
-        ' Four decimal runs follow, each ended by one non-digit byte; an empty run gives 0.
-        While bData(iByteRead) >= &H30 And bData(iByteRead) <= &H39
-            sTest &= Chr(bData(iByteRead))
-            iByteRead += 1
-        End While
-        iByteRead += 1
-
-        iRed = Val(sTest)
-
         sAlpha = ""
+        ' Four decimal runs follow, each ended by one non-digit byte; an empty run gives 0.
         While bData(iByteRead) >= &H30 And bData(iByteRead) <= &H39
             sAlpha &= Chr(bData(iByteRead))
             iByteRead += 1
         End While
         iByteRead += 1
 
-        iGreen = Val(sAlpha)
+        iAlpha = Val(sAlpha)
+
+        sRed = ""
+        While bData(iByteRead) >= &H30 And bData(iByteRead) <= &H39
+            sRed &= Chr(bData(iByteRead))
+            iByteRead += 1
+        End While
+        iByteRead += 1
+
+        iRed = Val(sRed)
 
         sTemp = ""
         While bData(iByteRead) >= &H30 And bData(iByteRead) <= &H39
@@ -326,18 +326,18 @@ Public Class PlayerList
         End While
         iByteRead += 1
 
-        iBlue = Val(sTemp)
+        iGreen = Val(sTemp)
 
         sTemp = ""
         While bData(iByteRead) >= &H30 And bData(iByteRead) <= &H39
             sTemp &= Chr(bData(iByteRead))
             iByteRead += 1
         End While
-        iAlpha = Val(sTemp)
+        iBlue = Val(sTemp)
 
         ' FromArgb takes alpha first, so digits 255, 180, 20, 20 give alpha 255, red 180, green
         ' 20, blue 20. A value above 255 throws, which fLoadPlayers catches.
-        oP.Color = Color.FromArgb(iRed, iGreen, iBlue, iAlpha)
+        oP.Color = Color.FromArgb(iAlpha, iRed, iGreen, iBlue)
         iCurrent = iByteRead
         Return oP
 
