@@ -123,7 +123,7 @@ Public Class EventList
         iEvents = 0
         iActualPlayers = 0
         For i = 0 To oPlayerArray.Players.Length - 1
-            If oPlayerArray.Players(i).PlayerType <> 0 Then
+            If oPlayerArray.Players(i).PlayerType <> PlayerTypes.OBSERVER Then
                 iActualPlayers = iActualPlayers + 1
             End If
         Next
@@ -183,7 +183,7 @@ Public Class EventList
         iNext = iCurrent + 1
         iLastDuration = bData(iCurrent - 1)
 
-        If bData(iNext) Mod 16 = 13 And Int(bData(iNext) / 16) <= 9 Then
+        If bData(iNext) Mod 16 = cTypes.tHotkey And Int(bData(iNext) / 16) <= 9 Then
             oEvent = fParseHotkey(bData, iCurrent)
 
         ElseIf bData(iNext) = cTypes.tSync Then
@@ -204,7 +204,7 @@ Public Class EventList
         ElseIf bData(iNext) = cTypes.tSelect Then
             oEvent = fParseSelect_NEW(bData, iCurrent)
 
-        ElseIf bData(iNext) Mod 16 = 12 Then
+        ElseIf bData(iNext) Mod 16 = cTypes.tSelect3 Then
             oEvent = fParseSelect_NEW(bData, iCurrent)
 
         ElseIf bData(iNext) = cTypes.tAbility Then
@@ -641,14 +641,14 @@ Public Class EventList
                 If fCheckByteID(bData(iCurrent)) Then
                     iPlayerID = GetPlayerID_NEW(bData(iCurrent))
                     iNext = iCurrent + 1
-                    If bData(iNext) Mod 16 = 13 And CLng(bData(iNext) / 16) <= 9 _
+                    If bData(iNext) Mod 16 = cTypes.tHotkey And CLng(bData(iNext) / 16) <= 9 _
                     Or bData(iNext) = cTypes.tSelect Or bData(iNext) = cTypes.tScreenMove _
                     Or bData(iNext) = cTypes.tAbility Or bData(iNext) = cTypes.tCamera _
                     Or bData(iNext) = 0 And bData(iNext + 1) = 0 _
                     And bData(iNext + 2) = 0 And bData(iNext + 3) = 0 Then
                         s = HF.fHexFix(Hex(bData(iNext)))
                         fLastType = bData(iNext) = cTypes.tAbility
-                        If (bData(iNext) Mod 16 = 13 And CLng(bData(iNext) / 16) <= 9) _
+                        If (bData(iNext) Mod 16 = cTypes.tHotkey And CLng(bData(iNext) / 16) <= 9) _
                     Or bData(iNext) = cTypes.tAbility Then
 
                             If iPlayerID < iActualPlayers Then
@@ -679,12 +679,12 @@ Public Class EventList
     Private Function fGetPlayerID(ByRef bData() As Byte, _
                                   ByVal iCurrent As Integer) As Integer
         Dim iOut As Integer = 0
-        If bData(iCurrent + 1) = 129 Then
-            iOut = bData(iCurrent) - 97
-        ElseIf bData(iCurrent + 1) = &H89 Then
-            iOut = bData(iCurrent) - 161
+        If bData(iCurrent + 1) = cTypes.tCamera Then
+            iOut = bData(iCurrent) - cTypes.tPlayerCam1
+        ElseIf bData(iCurrent + 1) = cTypes.tScreenMove Then
+            iOut = bData(iCurrent) - cTypes.tScreenMove1
         Else
-            iOut = bData(iCurrent) - 33
+            iOut = bData(iCurrent) - cTypes.tPlayer1
         End If
         If iOut > oPlayerArray.Players.Length Then
             Return -1

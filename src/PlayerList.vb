@@ -211,7 +211,7 @@ Public Class PlayerList
 
     ''' <summary>
     ''' Looks for another occurrence of sName after the first, skipping one found before position
-    ''' 150. Found gives 1; otherwise 0 when bTop is True, 2 when False.
+    ''' 150. Found gives PLAYER; otherwise OBSERVER when bTop is True, AI when False.
     ''' </summary>
     Private Function fGetPlayerType(ByRef sData As String, ByVal sName As String, ByRef bTop As Boolean) As Integer
         Dim iInstOldIndex As Integer
@@ -224,14 +224,14 @@ Public Class PlayerList
         End If
 
         If bTop Then
-            If iInstIndex > 0 Then Return 1 Else Return 0
+            If iInstIndex > 0 Then Return PlayerTypes.PLAYER Else Return PlayerTypes.OBSERVER
         Else
-            If iInstIndex > 0 Then Return 1 Else Return 2
+            If iInstIndex > 0 Then Return PlayerTypes.PLAYER Else Return PlayerTypes.AI
         End If
     End Function
 
     ''' <summary>
-    ''' Type 1 reads after the second occurrence of the name, type 2 after the first; type 0 returns
+    ''' PLAYER reads after the second occurrence of the name, AI after the first; OBSERVER returns
     ''' early with transparent black.
     ''' </summary>
     Private Function fGetPlayerInfo(ByRef bData() As Byte, ByRef sData As String, ByVal sPlayer As String, ByVal iPlayerType As Integer, Optional ByRef iCurrent As Integer = 0) As Player
@@ -251,23 +251,23 @@ Public Class PlayerList
         oP.Name = sPlayer
         oP.Events = 0           ' Inistalize the Players event tracking
         oP.StartPosition.X = 1
-        If iPlayerType = 0 Then
-            oP.PlayerType = 0
+        If iPlayerType = PlayerTypes.OBSERVER Then
+            oP.PlayerType = PlayerTypes.OBSERVER
             oP.Race = RACE_ERROR
             oP.Color = Color.FromArgb(0, 0, 0, 0)
             Return oP
         End If
 
-        If iPlayerType = 1 Then
+        If iPlayerType = PlayerTypes.PLAYER Then
             iLoop = InStr(sData, sPlayer) ' finds the first instance of the string
             iByteRead = InStr(iLoop + 1, sData, sPlayer) + sPlayer.Length ' for instance - Char_##ImageType
-            oP.PlayerType = 1
+            oP.PlayerType = PlayerTypes.PLAYER
         End If
 
-        If iPlayerType = 2 Then
+        If iPlayerType = PlayerTypes.AI Then
             iLoop = InStr(sData, sPlayer) ' finds the first instance of the string
             iByteRead = iLoop + sPlayer.Length  ' ' for instance - Char_##ImageType
-            oP.PlayerType = 2
+            oP.PlayerType = PlayerTypes.AI
         End If
 
         ' The byte after the name sizes the block skipped below; the block's first byte selects
