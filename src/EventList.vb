@@ -103,19 +103,7 @@ Public Class EventList
     Private Function fPopulateEventData(ByRef bData() As Byte) As Boolean
         '[00][1B][03][0C][0B][FF][09][0D] 00 fF 0b 05 09 02 0b 42 00 01 0b 52+
         Dim iCurrent As Integer = 0
-        Dim iLast As Integer
-        Dim iLast2 As Integer = 0
-        Dim oFirstEvent As GameEvent
-        Dim fReversed As Boolean = False
         Dim oCurrentEvent As GameEvent
-        Dim iThisEvent As Integer = 0
-        Dim sLast, sLast1, sLast2, sLast3 As String
-        Dim iLastEvent As Integer = 0
-        Dim iTempID As Integer = 0
-        Dim sCanOut As String
-        Dim sLastPlayer As String = ""
-        Dim bLastPlayer As Byte
-        Dim bGiven As Boolean = False
 
         aUnits = New UInt32() {0}
         aAbilities = New UInt32() {0}
@@ -173,7 +161,6 @@ Public Class EventList
         Dim oEvent As New GameEvent
         Dim iNext As Integer
         Dim iLastDuration As Integer = 0
-        Dim bsub As Integer = 0
 
 
         Dim iTS As UInt32 = HF.EventTimeStamper(bData, iCurrent)
@@ -275,7 +262,6 @@ Public Class EventList
         Dim oTempEvent As New GameEvent
         Dim iLength As Integer
         Dim iStart As Integer
-        Dim Cam As String = ""
 
         iLength = 22
         iStart = iCurrent
@@ -429,14 +415,10 @@ Public Class EventList
         iStart = iCurrent
         bLast = False
         Dim iFilled As Integer
-        Dim bActualMask As Byte 'Actual 1's and 0's of the selection inclusions
-        Dim bEmptyMask As Byte  'Actual 1's and 0's of the selection deletions
-        Dim bEmptited As Byte   'Empty Tiles
         Dim iFullEmpty As Integer 'So we skip over Fulls and Empty correctly
         Dim iEmpty, iEmptyOnLast, iEmptited As Integer
         Dim bEmpty, bFull As Byte
 
-        Dim bUnknown() As Byte
         Dim i As Integer
 
         oTempEvent.PlayerID = GetPlayerID_NEW(bData(iCurrent))
@@ -625,9 +607,7 @@ Public Class EventList
     Private Function fSkipAhead(ByRef bData() As Byte, _
                                 ByVal iCurrent As Integer) As Integer
         Dim iNext As Integer
-        Dim iLength As Integer = 0
         Dim s As String
-        Dim bSpecial As Boolean
         Dim iLastPlayer As Integer = iCurrent
         '[04][01][21][04][02][03][01] 03 [0C][02](as in 21 might come through here)
         Dim iPlayerID As UInt32 = 0
@@ -695,7 +675,7 @@ Public Class EventList
 
     Private Function fCheckByteID(ByVal bByte As Byte) As Boolean
         'Make up this byte
-        Dim fPossiblePlayer, fBadID As Boolean
+        Dim fPossiblePlayer As Boolean
         Dim bID As Byte = bByte And &HF
 
         fPossiblePlayer = (bByte >> 4 = &H6 Or bByte >> 4 = &H2 Or bByte >> 4 = &H8 Or _

@@ -58,7 +58,7 @@ Public Class MapInfo
     fPopulateMapInfo = (fLoadInfoFromReplayFile(bReplayData) Or fPopulateMapInfo)
   End Function
   Private Function fLoadInfoFromReplayFile(ByRef bReplayData() As Byte) As Boolean
-    Dim XLcur As Integer = 0, XLend As Integer, XLx As Integer, XLy As Integer, XLCh As Integer = 0
+    Dim XLcur As Integer = 0, XLend As Integer, XLx As Integer, XLCh As Integer = 0
     XLend = bReplayData.Length - 1
     sMapPath = ""
     sClient = ""

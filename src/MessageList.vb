@@ -72,11 +72,9 @@ Public Class MessageList
   End Function
 
   Private Function fGetSingleMessage(ByRef bData() As Byte, ByRef iCurrent As Integer) As Message
-    Dim iLength As Integer = 0, iStartMessage As Integer = 1, iElapsedTime As Integer = 0
-    Dim iUserID As Integer = 0, sUserName As String = "", bTemp As Byte = 0, x As Integer
-    Dim bTempArr() As Byte = {0, 0, 0, 0}
-    Dim iValue As Integer = 0
-    Dim sMsg As String = "", i As UInt32 = 0, i2 As UInt32 = 0, bFlags As Integer = 0
+    Dim iLength As Integer = 0, iElapsedTime As Integer = 0
+    Dim iUserID As Integer = 0, sUserName As String = "", x As Integer
+    Dim sMsg As String = "", i As UInt32 = 0, bFlags As Integer = 0
     ' TimeStamper leaves the cursor on the last timestamp byte, so the step below is still needed.
     iElapsedTime = HF.TimeStamper(bData, iCurrent)
     iCurrent += 1

@@ -114,9 +114,7 @@ Public Class PlayerList
     ''' </summary>
     Public Function fLoadPlayers(ByRef bData() As Byte) As Boolean
         Dim iByteRead As Integer = 1
-        Dim iToRead As Integer
         Dim iPlayerNdx As Integer = 0
-        Dim iItemCount As Integer = 0
         Dim sName As String = ""
         Dim iPlayerType As PlayerTypes = PlayerTypes.PLAYER
 
