@@ -223,11 +223,8 @@ Public Class EventList
 
     Private Function fParseHotkey(ByRef bData() As Byte, ByRef iCurrent As Integer) As GameEvent
         Dim oTempEvent As New GameEvent
-        Dim iLength, iStart, iUnits, iBitsInMask As Integer
-        iStart = iCurrent
+        Dim iLength As Integer
         iLength = 3
-        iUnits = 0
-        iBitsInMask = 0
 
         oTempEvent.PlayerID = fGetPlayerID(bData, iCurrent)
         If fGetPlayerID(bData, iCurrent) < 0 Then
@@ -261,10 +258,8 @@ Public Class EventList
     Private Function fParseCam(ByRef bData() As Byte, ByRef iCurrent As Integer) As GameEvent
         Dim oTempEvent As New GameEvent
         Dim iLength As Integer
-        Dim iStart As Integer
 
         iLength = 22
-        iStart = iCurrent
 
         'Identify the player
         oTempEvent.PlayerID = GetPlayerID_NEW(bData(iCurrent))
@@ -288,11 +283,9 @@ Public Class EventList
     Private Function fParseAbility(ByRef bData() As Byte,
                                    ByRef iCurrent As Integer) As GameEvent
         Dim oTempEvent As New GameEvent
-        Dim iLength, iStart, iUnits As Integer
+        Dim iLength As Integer
         Dim iTest As UInt32
         iLength = 0
-        iUnits = 0
-        iStart = iCurrent
         iTest = 0
         'PlayerID
         oTempEvent.PlayerID = GetPlayerID_NEW(bData(iCurrent))
@@ -370,13 +363,8 @@ Public Class EventList
     Private Function fParseSelect(ByRef bData() As Byte, _
                                   ByRef iCurrent As Integer) As GameEvent
         Dim oTempEvent As New GameEvent
-        Dim iLength, iCurrent2, iUnits, iStart As Integer
-        Dim bLast As Boolean
+        Dim iLength As Integer
         iLength = 0
-        iCurrent2 = 0
-        iUnits = 0
-        iStart = iCurrent
-        bLast = False
 
         oTempEvent.PlayerID = fGetPlayerID(bData, iCurrent)
 
@@ -407,13 +395,9 @@ Public Class EventList
     Private Function fParseSelect_NEW(ByRef bData() As Byte, _
                             ByRef iCurrent As Integer) As GameEvent
         Dim oTempEvent As New GameEvent
-        Dim iLength, iCurrent2, iUnits, iStart As Integer
-        Dim bLast As Boolean
+        Dim iLength, iUnits As Integer
         iLength = 0
         iUnits = 0
-        iCurrent2 = 0
-        iStart = iCurrent
-        bLast = False
         Dim iFilled As Integer
         Dim iFullEmpty As Integer 'So we skip over Fulls and Empty correctly
         Dim iEmpty, iEmptyOnLast, iEmptited As Integer
@@ -562,9 +546,7 @@ Public Class EventList
     Private Function fParseCamMove(ByRef bData() As Byte, _
                              ByRef iCurrent As Integer) As GameEvent
         Dim oTempEvent As New GameEvent
-        Dim iLength, iStart As Integer
-        iLength = 0
-        iStart = iCurrent
+        Dim iLength As Integer
         iLength = 4
         oTempEvent.PlayerID = GetPlayerID_NEW(bData(iCurrent))
 
@@ -607,11 +589,9 @@ Public Class EventList
     Private Function fSkipAhead(ByRef bData() As Byte, _
                                 ByVal iCurrent As Integer) As Integer
         Dim iNext As Integer
-        Dim s As String
         Dim iLastPlayer As Integer = iCurrent
         '[04][01][21][04][02][03][01] 03 [0C][02](as in 21 might come through here)
         Dim iPlayerID As UInt32 = 0
-        Dim fLastType As Boolean
         Do
             iLastPlayer = iCurrent
             'Check to see if we've gone too far
@@ -626,8 +606,6 @@ Public Class EventList
                     Or bData(iNext) = cTypes.tAbility Or bData(iNext) = cTypes.tCamera _
                     Or bData(iNext) = 0 And bData(iNext + 1) = 0 _
                     And bData(iNext + 2) = 0 And bData(iNext + 3) = 0 Then
-                        s = HF.fHexFix(Hex(bData(iNext)))
-                        fLastType = bData(iNext) = cTypes.tAbility
                         If (bData(iNext) Mod 16 = cTypes.tHotkey And CLng(bData(iNext) / 16) <= 9) _
                     Or bData(iNext) = cTypes.tAbility Then
 
