@@ -122,6 +122,6 @@ Public Class MessageList
   Private Function fGetTimeStamp(ByVal iElapsedFrames As Integer) As String
     Dim Tseconds As Double = iElapsedFrames / 16
 
-    Return HF.fHexFix(Math.Floor(Tseconds / 60)) & ":" & HF.fHexFix(CLng(Math.Floor(Tseconds Mod 60)))
+    Return HF.fHexFix(Math.Floor(Tseconds / 60)) & ":" & HF.fHexFix(Math.Floor(Tseconds Mod 60))
   End Function
 End Class
