@@ -163,7 +163,7 @@ Public Class EventList
         Dim iLastDuration As Integer = 0
 
 
-        Dim iTS As UInt32 = HF.EventTimeStamper(bData, iCurrent)
+        HF.EventTimeStamper(bData, iCurrent)
         If iCurrent < 0 Then
             Return fErrorEvent()
         End If
